@@ -38,9 +38,9 @@ Implements IMail
         End Get
     End Property
 
-    Public Sub New()
+    Shared Sub New()
         ' Dependent DLLs are looked for next to this assembly, because the host process probes
-        ' only its own folder.
+        ' only its own folder. The handler is added once for the process, not once for each Mail.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveAssemblies
     End Sub
 
@@ -187,7 +187,7 @@ Implements IMail
     ''' Returning Nothing leaves resolution to other handlers, or lets the load fail. Errors are
     ''' swallowed for the same reason.
     ''' </summary>
-    Private Function ResolveAssemblies(sender As Object, args As ResolveEventArgs) As Reflection.Assembly
+    Private Shared Function ResolveAssemblies(sender As Object, args As ResolveEventArgs) As Reflection.Assembly
         Try
             ' Haal de naam op van de gevraagde assembly (bijv. "System.Text.Json")
             Dim assemblyName As New Reflection.AssemblyName(args.Name)
