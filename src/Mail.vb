@@ -163,11 +163,11 @@ Implements IMail
                 Case "\"c : sb.Append("\\")
                 Case "/"c : sb.Append("\/")
                 Case "'"c : sb.Append("\u0027")
-                Case ChrW(8) : sb.Append("\b")
-                Case ChrW(12) : sb.Append("\f")
-                Case ChrW(10) : sb.Append("\n")
-                Case ChrW(13) : sb.Append("\r")
-                Case ChrW(9) : sb.Append("\t")
+                Case ControlChars.Back : sb.Append("\b")
+                Case ControlChars.FormFeed : sb.Append("\f")
+                Case ControlChars.Lf : sb.Append("\n")
+                Case ControlChars.Cr : sb.Append("\r")
+                Case ControlChars.Tab : sb.Append("\t")
                 Case Else
                     If Char.IsControl(c) Then
                         sb.Append("\u" & Convert.ToUInt16(c).ToString("X4"))
